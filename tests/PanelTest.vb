@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Joins the panel as the host program does: a drawing of the test's own opened and made active, a
 ''' markup database made from src/markup.sql and the test's rows, a UC_RedliningTree shown in a window
