@@ -6,7 +6,6 @@
 
 Namespace ISH.BLL.Documents
     Public Class Document
-        Public Property Id As Integer
         Public Property Hid As String
         Public Property Name As String
         Public Property Description As String
@@ -57,7 +56,7 @@ Namespace CloudServices
             Return (From f In IO.Directory.GetFiles(Store, "*.xml", IO.SearchOption.AllDirectories)
                     Let x = XElement.Load(f)
                     Where x.@appid = CStr(appId) AndAlso x.@type = CStr(docType)
-                    Select New ISH.BLL.Documents.Document With {.Id = CInt(Val(IO.Path.GetFileNameWithoutExtension(f))), .Hid = IO.Path.GetFileName(IO.Path.GetDirectoryName(f)),
+                    Select New ISH.BLL.Documents.Document With {.Hid = IO.Path.GetFileName(IO.Path.GetDirectoryName(f)),
                         .Name = x.@name, .Description = x.@description, .Data = IO.File.ReadAllBytes(IO.Path.ChangeExtension(f, ".dat"))}).ToList
         End Function
     End Class

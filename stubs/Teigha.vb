@@ -168,11 +168,6 @@ Namespace Teigha.DatabaseServices
                 Return ObjectId
             End Get
         End Property
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return New Handle(HandleValue)
-            End Get
-        End Property
         Public Overridable Sub [Erase]()
             _IsErased = True
         End Sub
