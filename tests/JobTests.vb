@@ -101,12 +101,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job08_ShowChangesDrawsPreviewsOnTheChangeLayer()
-        OpenDrawing(Inserts)
-        OpenDrawing(Template, "symbols.dwg", activate:=False)
-        AddHeader(HeaderUid, "Prüfung")
-        AddLayer("Änderungen", Changes, "change")
-        AddLayer("Neu", NewItem, "new", sort:=1)
-        Init()
+        ConnectChangesAndNewItem()
         Click("Änderungen", "Änderungen anzeigen")
         Click("Neu", "Änderungen anzeigen")
         Assert.Empty(Shown)
@@ -128,12 +123,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job09_CarryOutChangesAppliesThemToTheDrawing()
-        OpenDrawing(Inserts)
-        OpenDrawing(Template, "symbols.dwg", activate:=False)
-        AddHeader(HeaderUid, "Prüfung")
-        AddLayer("Änderungen", Changes, "change")
-        AddLayer("Neu", NewItem, "new", sort:=1)
-        Init()
+        ConnectChangesAndNewItem()
         Click("Änderungen", "Änderungen durchführen")
         Click("Neu", "Änderungen durchführen")
         Assert.Empty(Shown)

@@ -95,6 +95,16 @@ Public MustInherit Class PanelTest
         Init()
     End Sub
 
+    ''' <summary>The drawing with Inserts, the template drawing, and a header with Changes and a NewItem layer.</summary>
+    Protected Sub ConnectChangesAndNewItem()
+        OpenDrawing(Inserts)
+        OpenDrawing(Template, "symbols.dwg", activate:=False)
+        AddHeader(HeaderUid, "Prüfung")
+        AddLayer("Änderungen", Changes, "change")
+        AddLayer("Neu", NewItem, "new", sort:=1)
+        Init()
+    End Sub
+
     Protected Sub Init()
         Assert.True(Panel.Init("ELDATIA;Data Source=" & DbFile))
     End Sub
