@@ -1,6 +1,7 @@
 ' Stand-in for the CAD program's application API: Bricscad.ApplicationServices, Bricscad.EditorInput and
 ' the BricscadApp automation types. The CAD program is not rebuilt: documents are the in-memory drawings
 ' of Teigha.vb, opened from XML drawing files; a zoom window is kept as the document's view and printed.
+' Of the host's rules it keeps one: a document's drawing is written only under a document lock.
 
 Namespace Bricscad.ApplicationServices
 
@@ -32,13 +33,33 @@ Namespace Bricscad.ApplicationServices
         End Sub
 
         Public Function LockDocument() As DocumentLock
-            Return New DocumentLock
+            Return New DocumentLock(Database)
+        End Function
+
+        ''' <summary>Write while a lock from LockDocument is held, that is, not yet disposed.</summary>
+        Public Function LockMode() As DocumentLockMode
+            Return If(Database.Locks > 0, DocumentLockMode.Write, DocumentLockMode.NotLocked)
         End Function
     End Class
 
+    Public Enum DocumentLockMode
+        NotLocked
+        Write
+    End Enum
+
+    ''' <summary>Held until disposed. The objects of a document's drawing open for write only while one is held.</summary>
     Public Class DocumentLock
         Implements IDisposable
+        Private Db As Teigha.DatabaseServices.Database
+
+        Friend Sub New(db As Teigha.DatabaseServices.Database)
+            Me.Db = db
+            db.Locks += 1
+        End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
+            If Db Is Nothing Then Return
+            Db.Locks -= 1
+            Db = Nothing
         End Sub
     End Class
 End Namespace

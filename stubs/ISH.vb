@@ -103,6 +103,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
     Public Class ISHGIcon
         Inherits ISHGBase
         Public Property Scale As Double = 1
+        ''' <summary>Degrees.</summary>
         Public Property Rotation As Double
     End Class
 

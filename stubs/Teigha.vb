@@ -422,11 +422,15 @@ Namespace Teigha.DatabaseServices
         End Function
     End Class
 
-    ''' <summary>Changes apply at once; Dispose without Commit undoes nothing.</summary>
+    ''' <summary>
+    ''' Changes apply at once; Dispose without Commit undoes nothing. An object of a document's drawing
+    ''' opens for write only while the document is locked.
+    ''' </summary>
     Public Class Transaction
         Implements IDisposable
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
             If id.IsNull Then Throw New ArgumentException("eNullObjectId")
+            If mode = OpenMode.ForWrite AndAlso Not id.Target.Db.NoDocument AndAlso id.Target.Db.Locks = 0 Then Throw New InvalidOperationException("eLockViolation")
             Return id.Target
         End Function
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
@@ -444,7 +448,11 @@ Namespace Teigha.DatabaseServices
     End Class
 
     Public Class Database
+        Implements IDisposable
         Private ReadOnly Objects As New Dictionary(Of Long, DBObject)
+        Friend ReadOnly NoDocument As Boolean
+        ''' <summary>The document locks held on this drawing.</summary>
+        Friend Locks As Integer
         Private NextHandle As Long = 1
         Friend ReadOnly LayerTable As New LayerTable
         Friend ReadOnly ModelSpace As New BlockTableRecord
@@ -453,6 +461,7 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property TransactionManager As New TransactionManager
 
         Public Sub New(buildDefault As Boolean, noDocument As Boolean)
+            Me.NoDocument = noDocument
             Register(LayerTable)
             Register(ModelSpace)
             AddLayer("0")
@@ -491,6 +500,10 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Public Sub CloseInput(closeFile As Boolean)
+        End Sub
+
+        ''' <summary>The file was read whole on loading, so nothing stays open to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         ''' <summary>Reads a drawing file of the XML form in STUBS.md.</summary>
