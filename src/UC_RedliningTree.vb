@@ -1264,6 +1264,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Zeichnen des Markuplayers.", "DrawLayer", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         End Try
     End Sub
@@ -1277,11 +1278,9 @@ Public Class UC_RedliningTree
         Try
             doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
             ta = doc.Database.TransactionManager.StartTransaction()
-
+            ld = doc.LockDocument()
 
             unlockMarkupLayer(doc, ta)
-
-            ld = doc.LockDocument()
 
             Dim Layerid As Teigha.DatabaseServices.ObjectId = ISH.ISHAcadConn.ISHAcTools.createLayer(ta, doc.Database, UC_RedliningTree.MarkupPraefix, 1, -1, 0, "", True, True, 0)
             With CType(ta.GetObject(Layerid, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
@@ -1299,6 +1298,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Zeichnen des Markuplayers.", "DrawLayer", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         End Try
     End Sub
@@ -1398,7 +1398,7 @@ Public Class UC_RedliningTree
                     Dim insIds As Teigha.DatabaseServices.ObjectId = ISH.ISHAcadConn.ISHAcTools.BlockRefInsert(ta, doc, Nothing, grnode.BlockName,
                                     New Teigha.Geometry.Point3d(tGIcon.X, tGIcon.Y, tGIcon.Z), tLayID,
                                     New Teigha.Geometry.Scale3d(tGIcon.Scale, tGIcon.Scale, tGIcon.Scale),
-                                    tGIcon.Rotation, True, MsgTypes.All)
+                                    tGIcon.Rotation / 180 * Math.PI, True, MsgTypes.All)
                     Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(insIds, 1)
 
                 End If

@@ -51,6 +51,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job05_DrawFolderDrawsEveryElementOnTheLockedMarkupLayer()
         OpenDrawing(Blocks)
+        AddLayer("Gemischt", "<circle x='1' y='1' radius='1'/><change kind='group' handle='1A3' deleted='1'/>", sort:=1)
         Connect("Markierungen", Markups)
         Click("Markierungen", "Alle Markierungen anzeigen")
         Assert.Empty(Shown)
@@ -72,18 +73,24 @@ Public Class JobTests
                           End Sub)
         Dim icon As BlockReference = OnLayer(Of BlockReference)(MarkupLayer).Single
         Assert.Equal({"PIN", "(1,2)"}, {icon.Name, icon.Position.ToString})
+        Assert.Equal(Math.PI / 2, icon.Rotation, 6)
         With Layer(MarkupLayer)
             Assert.False(.IsPlottable)
             Assert.Equal(40, .Transparency.Alpha)
             Assert.True(.IsLocked)
         End With
+        ' A folder with a child that is no markup element fails, and gives the drawing's lock back.
+        Click("Gemischt", "Alle Markierungen anzeigen")
+        Assert.Equal(Bricscad.ApplicationServices.DocumentLockMode.NotLocked, Doc.LockMode())
     End Sub
 
     <Fact>
     Public Sub Job06_DrawElementDrawsOnlyThatElement()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
+        Dim before As Long = ISH.ISHTools.ISHMessaging.MessagesLastID(0)
         Click("text Hallo", "Markierung zeichnen")
+        Assert.False(ISH.ISHTools.ISHMessaging.MessagesErrOccured(before))
         Dim text As DBText = OnLayer(Of Entity)(MarkupLayer).Cast(Of DBText).Single
         Assert.Equal({"Hallo", "(5,5)"}, {text.TextString, text.Position.ToString})
         Assert.True(Layer(MarkupLayer).IsLocked)

@@ -33,7 +33,7 @@ Public MustInherit Class PanelTest
          <insert handle='4D0' block='MAST' layer='STROM' x='400' y='50'><attrib handle='4D1' tag='NR' x='400.5' y='51' height='0.25'>9</attrib></insert>"
     Protected Const Markups As String =
         "<polyline points='0,0 3,4 6,0' closed='1' filled='1'/><circle x='10' y='10' radius='2' filled='1'/>
-         <text x='5' y='5' height='2.5' scaled='1'>Hallo</text><text x='7' y='7' height='2.5' scaled='0'>klein</text><icon block='PIN' x='1' y='2'/>"
+         <text x='5' y='5' height='2.5' scaled='1'>Hallo</text><text x='7' y='7' height='2.5' scaled='0'>klein</text><icon block='PIN' x='1' y='2' rotation='90'/>"
     Protected Const Changes As String =
         "<change kind='group' handle='1A3' oldx='100' oldy='50' newx='110' newy='50'/>
          <change kind='group' handle='2B0' oldrotation='0' newrotation='90'/>
