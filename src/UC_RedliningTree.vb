@@ -494,6 +494,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
@@ -540,6 +541,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Es ist ein Fehler beim ausführen der Änderungen aufgetreten", "ElementChanged_Execute", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
@@ -577,6 +579,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
@@ -615,6 +618,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Es ist ein Fehler beim ausführen der Änderungen aufgetreten", "ElementChanged_Execute", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
@@ -662,6 +666,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
@@ -709,6 +714,7 @@ Public Class UC_RedliningTree
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, MsgTypes.All, False, Nothing)
             If Not ta Is Nothing Then ta.Dispose()
+            If Not ld Is Nothing Then ld.Dispose()
             ta = Nothing
         Finally
             If ISH.ISHTools.ISHMessaging.MessagesErrOccured(lastID) Then
