@@ -865,30 +865,32 @@ Public Class UC_RedliningTree
                 ' weight, colour and plot flag of the layer of the same name in the template file.
                 If layerdef Is Nothing Then
                     ' The template is read into a separate database without a document, and its
-                    ' input is closed again once the layer properties have been copied.
-                    Dim db As New Teigha.DatabaseServices.Database(False, True)
-                    Try
-                        db.ReadDwgFile(bdfile, IO.FileShare.None, True, "")
-                        Dim oidcoll As New Teigha.DatabaseServices.ObjectIdCollection
-                        Dim tx As Teigha.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                        Dim lt As Teigha.DatabaseServices.LayerTable = tx.GetObject(db.LayerTableId, 0)
-                        ' When the template has no such layer, or cannot be read, nothing is
-                        ' created and layID keeps its default value for the insert below.
-                        If lt.Has(tChangedData.GraphObject.AcadLayer) Then
-                            Dim layrec As Teigha.DatabaseServices.LayerTableRecord = tx.GetObject(lt(tChangedData.GraphObject.AcadLayer), Teigha.DatabaseServices.OpenMode.ForRead)
-                            Dim newLay As Teigha.DatabaseServices.LayerTableRecord = ta.GetObject(ISH.ISHAcadConn.ISHAcTools.createLayer(ta, doc.Database, tChangedData.GraphObject.AcadLayer, 7, -1, 0, "", True, True, 0), Teigha.DatabaseServices.OpenMode.ForWrite)
-                            layID = newLay.ObjectId
-                            newLay.LineWeight = layrec.LineWeight
-                            newLay.Color = layrec.Color
-                            newLay.IsPlottable = layrec.IsPlottable
-                        End If
-                        ' This transaction on the template only reads, so it is disposed without a
-                        ' commit.
-                        tx.Dispose()
-                        db.CloseInput(True)
-                    Catch ex As Exception
+                    ' input is closed again once the layer properties have been copied. The
+                    ' database and its transaction are disposed also when reading fails.
+                    Using db As New Teigha.DatabaseServices.Database(False, True)
+                        Try
+                            db.ReadDwgFile(bdfile, IO.FileShare.None, True, "")
+                            Dim oidcoll As New Teigha.DatabaseServices.ObjectIdCollection
+                            Using tx As Teigha.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
+                                Dim lt As Teigha.DatabaseServices.LayerTable = tx.GetObject(db.LayerTableId, 0)
+                                ' When the template has no such layer, or cannot be read, nothing is
+                                ' created and layID keeps its default value for the insert below.
+                                If lt.Has(tChangedData.GraphObject.AcadLayer) Then
+                                    Dim layrec As Teigha.DatabaseServices.LayerTableRecord = tx.GetObject(lt(tChangedData.GraphObject.AcadLayer), Teigha.DatabaseServices.OpenMode.ForRead)
+                                    Dim newLay As Teigha.DatabaseServices.LayerTableRecord = ta.GetObject(ISH.ISHAcadConn.ISHAcTools.createLayer(ta, doc.Database, tChangedData.GraphObject.AcadLayer, 7, -1, 0, "", True, True, 0), Teigha.DatabaseServices.OpenMode.ForWrite)
+                                    layID = newLay.ObjectId
+                                    newLay.LineWeight = layrec.LineWeight
+                                    newLay.Color = layrec.Color
+                                    newLay.IsPlottable = layrec.IsPlottable
+                                End If
+                                ' This transaction on the template only reads, so it is disposed without a
+                                ' commit.
+                            End Using
+                            db.CloseInput(True)
+                        Catch ex As Exception
 
-                    End Try
+                        End Try
+                    End Using
                 Else
                     layID = layerdef.Id
                 End If
