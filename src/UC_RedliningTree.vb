@@ -1052,9 +1052,11 @@ Public Class UC_RedliningTree
                     Dim baseAng As Double = RotOffset / 180 * Math.PI
                     Dim diffAng As Double = (rotdiff - RotOffset) / 180 * Math.PI
 
-                    ' p lies in the positive X direction from the insertion point. p3 and p4 are p
-                    ' turned by the absolute middle angle and the absolute new angle.
+                    ' p lies in the positive X direction from the insertion point. p0, p3 and p4 are
+                    ' p turned by the absolute old, middle and new angle, so the arc starts at the old
+                    ' angle.
                     Dim p As New Teigha.Geometry.Point3d(tChangeBRef.Position.X + selboxsize / 3, tChangeBRef.Position.Y, 0)
+                    Dim p0 As Teigha.Geometry.Point3d = p.TransformBy(tmat)
                     Dim p3 As Teigha.Geometry.Point3d = p.TransformBy(tmat3)
                     Dim p4 As Teigha.Geometry.Point3d = p.TransformBy(tmat2)
                     Dim box As Teigha.DatabaseServices.Polyline = New Teigha.DatabaseServices.Polyline
@@ -1064,7 +1066,7 @@ Public Class UC_RedliningTree
                     ' gives negative bulges, that is, clockwise arcs.
                     Dim sBulge As Double = Math.Tan(baseAng / 4)
                     Dim sBulge2 As Double = Math.Tan(diffAng / 4)
-                    box.AddVertexAt(0, New Teigha.Geometry.Point2d(p.X, p.Y), sBulge, rad, rad)
+                    box.AddVertexAt(0, New Teigha.Geometry.Point2d(p0.X, p0.Y), sBulge, rad, rad)
                     box.AddVertexAt(1, New Teigha.Geometry.Point2d(p3.X, p3.Y), sBulge2, 3 * rad, 0)
                     box.AddVertexAt(2, New Teigha.Geometry.Point2d(p4.X, p4.Y), 0, 0, 0)
                     box.LayerId = idChange
@@ -1099,12 +1101,13 @@ Public Class UC_RedliningTree
                     Dim diffAng As Double = (rotdiff - RotOffset) / 180 * Math.PI
 
                     Dim p As New Teigha.Geometry.Point3d(CType(attref.Position, Teigha.Geometry.Point3d).X + selboxsize / 3, CType(attref.Position, Teigha.Geometry.Point3d).Y, 0)
+                    Dim p0 As Teigha.Geometry.Point3d = p.TransformBy(tmat)
                     Dim p3 As Teigha.Geometry.Point3d = p.TransformBy(tmat3)
                     Dim p4 As Teigha.Geometry.Point3d = p.TransformBy(tmat2)
                     Dim box As Teigha.DatabaseServices.Polyline = New Teigha.DatabaseServices.Polyline
                     Dim sBulge As Double = Math.Tan(baseAng / 4)
                     Dim sBulge2 As Double = Math.Tan(diffAng / 4)
-                    box.AddVertexAt(0, New Teigha.Geometry.Point2d(p.X, p.Y), sBulge, rad, rad)
+                    box.AddVertexAt(0, New Teigha.Geometry.Point2d(p0.X, p0.Y), sBulge, rad, rad)
                     box.AddVertexAt(1, New Teigha.Geometry.Point2d(p3.X, p3.Y), sBulge2, 3 * rad, 0)
                     box.AddVertexAt(2, New Teigha.Geometry.Point2d(p4.X, p4.Y), 0, 0, 0)
                     box.LayerId = idChange
