@@ -201,7 +201,7 @@ Public Class UC_RedliningTree
                                 ' Handles are stored as hex text without a prefix, and "&h" makes
                                 ' CLng parse them as hex: "1A3" becomes 419. A handle that does
                                 ' not resolve leaves zoomcenter at the origin and zoomSize at 0.
-                                tID = doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tchg.ChangedData.GraphObject.AcadHandle)), 0)
+                                tID = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tchg.ChangedData.GraphObject.AcadHandle)), 0)
                                 success = True
                             Catch ex As Exception
                                 success = False
@@ -216,7 +216,7 @@ Public Class UC_RedliningTree
 
                                 End Try
 
-                                Dim tEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tID, 0)
+                                Dim tEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tID, Teigha.DatabaseServices.OpenMode.ForRead)
                                 If TypeOf (tEntity) Is Teigha.DatabaseServices.BlockReference Then
                                     Dim tBref As Teigha.DatabaseServices.BlockReference = tEntity
                                     If (Not tBref Is Nothing) AndAlso TypeOf (tBref) Is Teigha.DatabaseServices.BlockReference Then
@@ -259,7 +259,7 @@ Public Class UC_RedliningTree
                                 ta = doc.Database.TransactionManager.StartTransaction()
                                 ld = doc.LockDocument
 
-                                Dim attref As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tchg.ChangedData.GraphObject.AcadHandle)), 0), 1), Teigha.DatabaseServices.AttributeReference)
+                                Dim attref As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tchg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                                 Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
                                 Dim tAtt As ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute = CType(tchg.ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute)
                                 If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
@@ -741,7 +741,7 @@ Public Class UC_RedliningTree
                     ' nothing. For example, insertion (10,10) and NewPosition (15,12) give (5,2)
                     ' the first time and (0,0) after that.
                     If TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance OrElse TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGIcon Then
-                        Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1)
+                        Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                         Dim tChangeBRef As Teigha.DatabaseServices.BlockReference = tChangeEntity
                         If (Not tChangeBRef Is Nothing) AndAlso TypeOf (tChangeBRef) Is Teigha.DatabaseServices.BlockReference Then
                             Dim NewPos As Teigha.Geometry.Point3d = ISH.ISHGeometrics.mMath.ISHPnt2P3D(tChg.ChangedData.NewPosition)
@@ -751,7 +751,7 @@ Public Class UC_RedliningTree
                             tChangeBRef.TransformBy(matDispl)
                         End If
                     ElseIf TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
-                        Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1), Teigha.DatabaseServices.AttributeReference)
+                        Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                         ' The owning block reference is opened only to confirm that the attribute
                         ' belongs to one. It is not modified.
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
@@ -765,7 +765,7 @@ Public Class UC_RedliningTree
                         Debug.Print("")
                     End If
                 ElseIf tChg.ChangedData.IsDeleted Then
-                    Dim tEraseEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1)
+                    Dim tEraseEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                     tEraseEntity.Erase()
                 End If
 
@@ -775,7 +775,7 @@ Public Class UC_RedliningTree
                 ' Like the attribute shift, it is relative and is added again on each run.
                 If tChg.ChangedData.NewRotation <> tChg.ChangedData.OldRotation Then
                     If TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance Then
-                        Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1)
+                        Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                         Dim tChangeBRef As Teigha.DatabaseServices.BlockReference = tChangeEntity
                         If (Not tChangeBRef Is Nothing) AndAlso TypeOf (tChangeBRef) Is Teigha.DatabaseServices.BlockReference Then
                             Dim RotationDiff As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
@@ -785,7 +785,7 @@ Public Class UC_RedliningTree
                             tChangeBRef.TransformBy(RotationDiff)
                         End If
                     ElseIf TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
-                        Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1), Teigha.DatabaseServices.AttributeReference)
+                        Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
                         Dim tAtt As ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute = CType(tChg.ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute)
                         If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
@@ -805,9 +805,9 @@ Public Class UC_RedliningTree
                 If tChg.ChangedData.PropertyName <> String.Empty Then
                     Dim tBlock As Teigha.DatabaseServices.Entity
                     If TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance OrElse tChg.ChangedData.GraphObject.AcadBlockHandle Is Nothing Then
-                        tBlock = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), 1)
+                        tBlock = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                     Else
-                        tBlock = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadBlockHandle)), 0), 1)
+                        tBlock = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadBlockHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                     End If
 
                     Dim tBref As Teigha.DatabaseServices.BlockReference = tBlock
@@ -872,7 +872,7 @@ Public Class UC_RedliningTree
                             db.ReadDwgFile(bdfile, IO.FileShare.None, True, "")
                             Dim oidcoll As New Teigha.DatabaseServices.ObjectIdCollection
                             Using tx As Teigha.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                                Dim lt As Teigha.DatabaseServices.LayerTable = tx.GetObject(db.LayerTableId, 0)
+                                Dim lt As Teigha.DatabaseServices.LayerTable = tx.GetObject(db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead)
                                 ' When the template has no such layer, or cannot be read, nothing is
                                 ' created and layID keeps its default value for the insert below.
                                 If lt.Has(tChangedData.GraphObject.AcadLayer) Then
@@ -908,7 +908,7 @@ Public Class UC_RedliningTree
                                                                    True,
                                                                    MsgTypes.All
                               )
-                Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(tInsertID, 1)
+                Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(tInsertID, Teigha.DatabaseServices.OpenMode.ForWrite)
                 ' Each recorded attribute gets the recorded width factor, height and rotation. It
                 ' is then moved to the insertion point plus its recorded offset, by the target
                 ' minus its current position. For example, insertion (100,50), offset (2,1) and
@@ -999,9 +999,9 @@ Public Class UC_RedliningTree
                     ' Attribute positions are relative to the owning block, so both arrow ends are
                     ' shifted by the block's insertion point before drawing.
                     Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(CType(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute), ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
-                    Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(0, attid, 0)
-                    Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, 0)
-                    Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, 0)
+                    Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(False, attid, 0)
+                    Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, Teigha.DatabaseServices.OpenMode.ForRead)
+                    Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead)
                     Dim RelpointOffset As New Teigha.Geometry.Point2d(bref.Position.X, bref.Position.Y)
                     Dim changeArrowCenter2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldPosition)
                     changeArrowCenter2d = New Teigha.Geometry.Point2d(changeArrowCenter2d.X + RelpointOffset.X, changeArrowCenter2d.Y + RelpointOffset.Y)
@@ -1026,7 +1026,7 @@ Public Class UC_RedliningTree
             If TypeOf (tDrawNode) Is Markup.Core.MarkupElementChangeNode AndAlso Not CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.NewRotation = CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldRotation Then
                 ' A rotation is shown as a curved arrow next to the insertion point.
                 If TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance Then
-                    Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle)), 0), 1)
+                    Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                     Dim tChangeBRef As Teigha.DatabaseServices.BlockReference = tChangeEntity
                     ' The size falls back to 5 drawing units when the block's extents cannot be
                     ' computed.
@@ -1077,9 +1077,9 @@ Public Class UC_RedliningTree
                 ElseIf TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
 
                     Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(CType(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute), ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
-                    Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(0, attid, 0)
-                    Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, 0)
-                    Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, 0)
+                    Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(False, attid, 0)
+                    Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, Teigha.DatabaseServices.OpenMode.ForRead)
+                    Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead)
                     ' Same fallback and sizing as for blocks, taken from the owning block's
                     ' extents.
                     Dim selboxsize As Double = 5
@@ -1130,9 +1130,9 @@ Public Class UC_RedliningTree
                     Dim tisOK As Boolean = False
                     Try
                         If TypeOf (nodechg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance OrElse nodechg.ChangedData.GraphObject.AcadBlockHandle = String.Empty Then
-                            tAttId = doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadHandle)), 0)
+                            tAttId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadHandle)), 0)
                         Else
-                            tAttId = doc.Database.GetObjectId(0, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadBlockHandle)), 0)
+                            tAttId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadBlockHandle)), 0)
                         End If
                         tisOK = True
                         If nodechg.ChangedData.NewValue Is Nothing Then tisOK = False
@@ -1141,7 +1141,7 @@ Public Class UC_RedliningTree
                     End Try
 
                     If tisOK Then
-                        Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, 0)
+                        Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, Teigha.DatabaseServices.OpenMode.ForRead)
                         Dim ChBref As Teigha.DatabaseServices.BlockReference = CheckingEntity
                         If (Not ChBref Is Nothing) AndAlso TypeOf (ChBref) Is Teigha.DatabaseServices.BlockReference Then
                             Dim AttRef As Teigha.DatabaseServices.AttributeReference = ISH.ISHAcadConn.ISHAcTools.BlockRefGetAttRef(ta, ChBref.AttributeCollection, CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.PropertyName, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1167,7 +1167,7 @@ Public Class UC_RedliningTree
                         End If
                     Else
                         If tisOK Then
-                            Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, 0)
+                            Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, Teigha.DatabaseServices.OpenMode.ForRead)
                             Dim ChBref As Teigha.DatabaseServices.BlockReference = CheckingEntity
                             If (Not ChBref Is Nothing) AndAlso TypeOf (ChBref) Is Teigha.DatabaseServices.BlockReference Then
                                 Dim AttRef As Teigha.DatabaseServices.AttributeReference = ISH.ISHAcadConn.ISHAcTools.BlockRefGetAttRef(ta, ChBref.AttributeCollection, CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.PropertyName, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1217,7 +1217,7 @@ Public Class UC_RedliningTree
                                                                    CType(tChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance).Rotation / 180 * Math.PI,
                                                                    True,
                                                                    MsgTypes.All)
-                Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(tInsertID, 1)
+                Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(tInsertID, Teigha.DatabaseServices.OpenMode.ForWrite)
                 Dim middle As Teigha.Geometry.Point3d = tBref.Position
                 Dim circlenormalvec3d As New Teigha.Geometry.Vector3d(0, 0, 1)
                 Dim cir1 As New Teigha.DatabaseServices.Circle(middle, circlenormalvec3d, ISH.ISHGeometrics.mMath.GetDist2d(tBref.GeometricExtents.MinPoint, tBref.GeometricExtents.MaxPoint))
@@ -1410,7 +1410,7 @@ Public Class UC_RedliningTree
                                     New Teigha.Geometry.Point3d(tGIcon.X, tGIcon.Y, tGIcon.Z), tLayID,
                                     New Teigha.Geometry.Scale3d(tGIcon.Scale, tGIcon.Scale, tGIcon.Scale),
                                     tGIcon.Rotation / 180 * Math.PI, True, MsgTypes.All)
-                    Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(insIds, 1)
+                    Dim tBref As Teigha.DatabaseServices.BlockReference = ta.GetObject(insIds, Teigha.DatabaseServices.OpenMode.ForWrite)
 
                 End If
             End If
@@ -1425,7 +1425,7 @@ Public Class UC_RedliningTree
     ''' </summary>
     Public Shared Sub unlockMarkupLayer(ByVal doc As Bricscad.ApplicationServices.Document, ByVal ta As Teigha.DatabaseServices.Transaction)
         Try
-            Dim tlaytableBR As Teigha.DatabaseServices.LayerTable = CType(ta.GetObject(doc.Database.LayerTableId, 1), Teigha.DatabaseServices.LayerTable)
+            Dim tlaytableBR As Teigha.DatabaseServices.LayerTable = CType(ta.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTable)
             With tlaytableBR
                 For Each tid As Teigha.DatabaseServices.ObjectId In tlaytableBR
                     ' Every layer is opened for write, including those that do not match.
@@ -1446,7 +1446,7 @@ Public Class UC_RedliningTree
     ''' </summary>
     Public Shared Sub lockMarkupLayer(ByVal doc As Bricscad.ApplicationServices.Document, ByVal ta As Teigha.DatabaseServices.Transaction)
         Try
-            Dim tlaytableBR As Teigha.DatabaseServices.LayerTable = CType(ta.GetObject(doc.Database.LayerTableId, 1), Teigha.DatabaseServices.LayerTable)
+            Dim tlaytableBR As Teigha.DatabaseServices.LayerTable = CType(ta.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTable)
             With tlaytableBR
                 For Each tid As Teigha.DatabaseServices.ObjectId In tlaytableBR
                     Dim trec As Teigha.DatabaseServices.LayerTableRecord = ta.GetObject(tid, Teigha.DatabaseServices.OpenMode.ForWrite)
@@ -1483,7 +1483,7 @@ Public Class UC_RedliningTree
             End If
 
             ' Layers are erased only after their entities, within the same transaction.
-            laytable = ta.GetObject(doc.Database.LayerTableId, 1)
+            laytable = ta.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
             For Each tid As Teigha.DatabaseServices.ObjectId In laytable
                 Dim trec As Teigha.DatabaseServices.LayerTableRecord = ta.GetObject(tid, Teigha.DatabaseServices.OpenMode.ForWrite)
                 If trec.Name Like UC_RedliningTree.MarkupPraefix & "*" Then trec.Erase()
