@@ -110,7 +110,7 @@ Public Class UC_RedliningTree
     ''' Runs from the header menu, so the selected node is a header node. It updates only the
     ''' header's state, not the state of its layers.
     ''' </summary>
-    Private Sub MarkElAsSolved(ByVal e As Object, ByVal sender As Object)
+    Private Sub MarkElAsSolved(ByVal sender As Object, ByVal e As Object)
 
         Dim tHead As MarkupHeaderNode = Me.uc_Markup.SelectedTreeNode
         DBLayer.UpdateHeaderState(Me.ds, tHead.Uid, "REVIEW", 0)
@@ -118,7 +118,7 @@ Public Class UC_RedliningTree
     ''' <summary>
     ''' Hands the selected header to CloudUpload with a fixed name and the header's description.
     ''' </summary>
-    Private Sub UploadToCloud(ByVal e As Object, ByVal sender As Object)
+    Private Sub UploadToCloud(ByVal sender As Object, ByVal e As Object)
 
         Dim tHead As MarkupHeaderNode = Me.uc_Markup.SelectedTreeNode
         CloudUpload(tHead.Uid, "Markup abgeschlossen", tHead.Description)
@@ -128,7 +128,7 @@ Public Class UC_RedliningTree
     ''' Zooms the active view to the selected markup, change or new-item node after making sure the
     ''' right drawing is active. The window is a square of side zoomSize around zoomcenter.
     ''' </summary>
-    Private Sub Zoom2Element(ByVal e As Object, ByVal sender As Object)
+    Private Sub Zoom2Element(ByVal sender As Object, ByVal e As Object)
         ' Only messages added after this id are shown at the end.
         Dim tmsgID As Long = MessagesLastID(MsgTypes.All)
         Dim dcorner1(2) As Double, dcorner2(2) As Double
@@ -412,7 +412,7 @@ Public Class UC_RedliningTree
     ''' The drawing is taken from the first child only, and all children are expected to belong to
     ''' it. An empty folder leaves the name empty, which makes GetDrawing ask.
     ''' </summary>
-    Private Sub DrawMarkupFolder(ByVal e As Object, ByVal sender As Object)
+    Private Sub DrawMarkupFolder(ByVal sender As Object, ByVal e As Object)
         Try
             Dim folder As MarkupFolderNode = Me.uc_Markup.SelectedTreeNode
             Dim DWGFound As Boolean = True
@@ -429,7 +429,7 @@ Public Class UC_RedliningTree
 
         End Try
     End Sub
-    Private Sub DrawMarkupElement(ByVal e As Object, ByVal sender As Object)
+    Private Sub DrawMarkupElement(ByVal sender As Object, ByVal e As Object)
         Try
             Dim MElement As MarkupElementNode = uc_Markup.SelectedTreeNode
             Dim DWGFound As Boolean = True
@@ -452,7 +452,7 @@ Public Class UC_RedliningTree
     ''' Previews the selected change. Transaction, lock and layer unlock are set up in whichever
     ''' document is active after GetDrawing.
     ''' </summary>
-    Private Sub ElementChanged_Mark(ByVal e As Object, ByVal sender As Object)
+    Private Sub ElementChanged_Mark(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -506,7 +506,7 @@ Public Class UC_RedliningTree
     ''' Same flow as ElementChanged_Mark, but applies the change to the drawing through
     ''' ExecuteChange.
     ''' </summary>
-    Private Sub ElementChanged_Execute(ByVal e As Object, ByVal sender As Object)
+    Private Sub ElementChanged_Execute(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -552,7 +552,7 @@ Public Class UC_RedliningTree
     ''' <summary>
     ''' Same flow as ElementChanged_Mark, for a selected new-item node.
     ''' </summary>
-    Private Sub ElementNew_Mark(ByVal e As Object, ByVal sender As Object)
+    Private Sub ElementNew_Mark(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -591,7 +591,7 @@ Public Class UC_RedliningTree
     ''' Same flow as ElementChanged_Execute, with the selected node read as a
     ''' MarkupElementChangeNode.
     ''' </summary>
-    Private Sub ElementNew_Execute(ByVal e As Object, ByVal sender As Object)
+    Private Sub ElementNew_Execute(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -627,7 +627,7 @@ Public Class UC_RedliningTree
         End Try
     End Sub
 
-    Private Sub FolderChanged_Mark(ByVal e As Object, ByVal sender As Object)
+    Private Sub FolderChanged_Mark(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -674,7 +674,7 @@ Public Class UC_RedliningTree
             End If
         End Try
     End Sub
-    Private Sub FolderChanged_Execute(ByVal e As Object, ByVal sender As Object)
+    Private Sub FolderChanged_Execute(ByVal sender As Object, ByVal e As Object)
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim doc As Bricscad.ApplicationServices.Document = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
@@ -1530,7 +1530,7 @@ Public Class UC_RedliningTree
         If chk_ZoomOnSelect.Checked Then
             If TypeOf (uc_Markup.SelectedTreeNode) Is Markup.Core.MarkupElementChangeNode OrElse
                 TypeOf (uc_Markup.SelectedTreeNode) Is Markup.Core.MarkupElementNewItemNode Then
-                Zoom2Element(e, sender)
+                Zoom2Element(sender, e)
             End If
         End If
     End Sub
