@@ -261,7 +261,6 @@ Public Class UC_RedliningTree
 
                                 Dim attref As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tchg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                                 Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
-                                Dim tAtt As ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute = CType(tchg.ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute)
                                 If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
                                     ' For a move, the window is twice the distance moved, centred
                                     ' between the old and new absolute positions. For example, a
@@ -278,15 +277,6 @@ Public Class UC_RedliningTree
                                         cenY = (bref.Position.Y + tchg.ChangedData.OldPosition.Y + (bref.Position.Y + tchg.ChangedData.NewPosition.Y)) / 2
                                         zoomcenter = New Teigha.Geometry.Point3d(cenX, cenY, 0)
 
-                                        Dim pOP As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(tchg.ChangedData.OldPosition)
-                                        pOP = New Teigha.Geometry.Point2d(pOP.X + bref.Position.X, pOP.Y + bref.Position.Y)
-                                        Dim pNP As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(tchg.ChangedData.NewPosition)
-                                        pNP = New Teigha.Geometry.Point2d(pNP.X + bref.Position.X, pNP.Y + bref.Position.Y)
-
-                                        Dim cX As Double = (pOP.X + pNP.X) / 2
-                                        Dim cY As Double = (pOP.Y + pNP.Y) / 2
-
-                                        Debug.Print("")
                                     Else
                                         ' For a rotation, the window is centred on the insertion
                                         ' point and is five times the block's extents diagonal.
@@ -656,7 +646,7 @@ Public Class UC_RedliningTree
             If DWGFound Then
                 ' All children share one transaction. DrawChange logs its own errors, so a failing
                 ' child does not stop the rest, and the commit still happens.
-                For Each tMarkupNode As MarkupBaseNode In CType(tfolder, MarkupFolderNode).Nodes()
+                For Each tMarkupNode As MarkupBaseNode In tfolder.Nodes()
                     DrawChange(doc, ta, tMarkupNode)
                 Next
             End If
@@ -704,7 +694,7 @@ Public Class UC_RedliningTree
             If DWGFound Then
                 ' ExecuteChange also logs its own errors, so changes that succeeded are committed
                 ' even when others in the folder failed.
-                For Each tMarkupNode As MarkupBaseNode In CType(tfolder, MarkupFolderNode).Nodes()
+                For Each tMarkupNode As MarkupBaseNode In tfolder.Nodes()
                     ExecuteChange(doc, ta, tMarkupNode)
                 Next
             End If
@@ -755,14 +745,12 @@ Public Class UC_RedliningTree
                         ' The owning block reference is opened only to confirm that the attribute
                         ' belongs to one. It is not modified.
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
-                        Dim tAtt As ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute = CType(tChg.ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute)
                         If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
                             Dim NewPos As New Teigha.Geometry.Vector3d(tChg.ChangedData.NewPosition.X - tChg.ChangedData.OldPosition.X, tChg.ChangedData.NewPosition.Y - tChg.ChangedData.OldPosition.Y, 0)
                             Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(NewPos)
                             AttRef.TransformBy(matDispl)
 
                         End If
-                        Debug.Print("")
                     End If
                 ElseIf tChg.ChangedData.IsDeleted Then
                     Dim tEraseEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
@@ -787,7 +775,6 @@ Public Class UC_RedliningTree
                     ElseIf TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
                         Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
-                        Dim tAtt As ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute = CType(tChg.ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute)
                         If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
                             Dim RotationDiff As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
                             ' Attribute references pivot on their own position, not on the block's
@@ -870,7 +857,6 @@ Public Class UC_RedliningTree
                     Using db As New Teigha.DatabaseServices.Database(False, True)
                         Try
                             db.ReadDwgFile(bdfile, IO.FileShare.None, True, "")
-                            Dim oidcoll As New Teigha.DatabaseServices.ObjectIdCollection
                             Using tx As Teigha.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
                                 Dim lt As Teigha.DatabaseServices.LayerTable = tx.GetObject(db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead)
                                 ' When the template has no such layer, or cannot be read, nothing is
@@ -998,7 +984,7 @@ Public Class UC_RedliningTree
                 ElseIf TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
                     ' Attribute positions are relative to the owning block, so both arrow ends are
                     ' shifted by the block's insertion point before drawing.
-                    Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(CType(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute), ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
+                    Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle))
                     Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(False, attid, 0)
                     Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, Teigha.DatabaseServices.OpenMode.ForRead)
                     Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1076,7 +1062,7 @@ Public Class UC_RedliningTree
 
                 ElseIf TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
 
-                    Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(CType(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute), ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
+                    Dim attid As Teigha.DatabaseServices.Handle = New Teigha.DatabaseServices.Handle(CLng("&h" & CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle))
                     Dim objId As Teigha.DatabaseServices.ObjectId = doc.Database.GetObjectId(False, attid, 0)
                     Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, Teigha.DatabaseServices.OpenMode.ForRead)
                     Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1100,7 +1086,7 @@ Public Class UC_RedliningTree
                     Dim baseAng As Double = RotOffset / 180 * Math.PI
                     Dim diffAng As Double = (rotdiff - RotOffset) / 180 * Math.PI
 
-                    Dim p As New Teigha.Geometry.Point3d(CType(attref.Position, Teigha.Geometry.Point3d).X + selboxsize / 3, CType(attref.Position, Teigha.Geometry.Point3d).Y, 0)
+                    Dim p As New Teigha.Geometry.Point3d(attref.Position.X + selboxsize / 3, attref.Position.Y, 0)
                     Dim p0 As Teigha.Geometry.Point3d = p.TransformBy(tmat)
                     Dim p3 As Teigha.Geometry.Point3d = p.TransformBy(tmat3)
                     Dim p4 As Teigha.Geometry.Point3d = p.TransformBy(tmat2)
