@@ -736,8 +736,7 @@ Public Class UC_RedliningTree
                         If (Not tChangeBRef Is Nothing) AndAlso TypeOf (tChangeBRef) Is Teigha.DatabaseServices.BlockReference Then
                             Dim NewPos As Teigha.Geometry.Point3d = ISH.ISHGeometrics.mMath.ISHPnt2P3D(tChg.ChangedData.NewPosition)
                             Dim Pointdifference As New Teigha.Geometry.Vector3d(NewPos.X - tChangeBRef.Position.X, NewPos.Y - tChangeBRef.Position.Y, 0)
-                            Dim matDispl As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
-                            matDispl = Teigha.Geometry.Matrix3d.Displacement(Pointdifference)
+                            Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(Pointdifference)
                             tChangeBRef.TransformBy(matDispl)
                         End If
                     ElseIf TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
@@ -766,20 +765,18 @@ Public Class UC_RedliningTree
                         Dim tChangeEntity As Teigha.DatabaseServices.Entity = ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite)
                         Dim tChangeBRef As Teigha.DatabaseServices.BlockReference = tChangeEntity
                         If (Not tChangeBRef Is Nothing) AndAlso TypeOf (tChangeBRef) Is Teigha.DatabaseServices.BlockReference Then
-                            Dim RotationDiff As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
                             ' Block references pivot on their insertion point, so the insertion
                             ' point itself stays where it is.
-                            RotationDiff = Teigha.Geometry.Matrix3d.Rotation((tChg.ChangedData.NewRotation - tChg.ChangedData.OldRotation) / 180 * Math.PI, New Teigha.Geometry.Vector3d(0, 0, 1), tChangeBRef.Position)
+                            Dim RotationDiff As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Rotation((tChg.ChangedData.NewRotation - tChg.ChangedData.OldRotation) / 180 * Math.PI, New Teigha.Geometry.Vector3d(0, 0, 1), tChangeBRef.Position)
                             tChangeBRef.TransformBy(RotationDiff)
                         End If
                     ElseIf TypeOf (tChg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGAttribute Then
                         Dim AttRef As Teigha.DatabaseServices.AttributeReference = CType(ta.GetObject(doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & tChg.ChangedData.GraphObject.AcadHandle)), 0), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.AttributeReference)
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
                         If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
-                            Dim RotationDiff As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
                             ' Attribute references pivot on their own position, not on the block's
                             ' insertion point.
-                            RotationDiff = Teigha.Geometry.Matrix3d.Rotation((tChg.ChangedData.NewRotation - tChg.ChangedData.OldRotation) / 180 * Math.PI, New Teigha.Geometry.Vector3d(0, 0, 1), AttRef.Position)
+                            Dim RotationDiff As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Rotation((tChg.ChangedData.NewRotation - tChg.ChangedData.OldRotation) / 180 * Math.PI, New Teigha.Geometry.Vector3d(0, 0, 1), AttRef.Position)
                             AttRef.TransformBy(RotationDiff)
                         End If
                     End If
@@ -907,8 +904,7 @@ Public Class UC_RedliningTree
                         AttRef.Rotation = tAtt.Rotation / 180 * Math.PI
                         Dim NewPos As New Teigha.Geometry.Vector3d(tBref.Position.X + tAtt.X - AttRef.Position.X, tBref.Position.Y + tAtt.Y - AttRef.Position.Y, 0)
 
-                        Dim matDispl As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d
-                        matDispl = Teigha.Geometry.Matrix3d.Displacement(NewPos)
+                        Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(NewPos)
                         AttRef.TransformBy(matDispl)
                     End If
                 Next
@@ -1244,8 +1240,7 @@ Public Class UC_RedliningTree
             Dim Layerid As Teigha.DatabaseServices.ObjectId = ISH.ISHAcadConn.ISHAcTools.createLayer(ta, doc.Database, UC_RedliningTree.MarkupPraefix, 1, -1, 0, "", True, True, 0)
             With CType(ta.GetObject(Layerid, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
                 .IsPlottable = False
-                Dim tTransp As Teigha.Colors.Transparency = New Teigha.Colors.Transparency(40)
-                .Transparency = tTransp
+                .Transparency = New Teigha.Colors.Transparency(40)
             End With
 
 
@@ -1282,8 +1277,7 @@ Public Class UC_RedliningTree
             Dim Layerid As Teigha.DatabaseServices.ObjectId = ISH.ISHAcadConn.ISHAcTools.createLayer(ta, doc.Database, UC_RedliningTree.MarkupPraefix, 1, -1, 0, "", True, True, 0)
             With CType(ta.GetObject(Layerid, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
                 .IsPlottable = False
-                Dim tTransp As Teigha.Colors.Transparency = New Teigha.Colors.Transparency(40)
-                .Transparency = tTransp
+                .Transparency = New Teigha.Colors.Transparency(40)
             End With
 
             Dim tdrawnode As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase = tMarkup.Base
@@ -1453,11 +1447,10 @@ Public Class UC_RedliningTree
         Dim ta As Teigha.DatabaseServices.Transaction = Nothing
         Dim ld As Bricscad.ApplicationServices.DocumentLock = Nothing
         Try
-            Dim ldoc As Bricscad.ApplicationServices.Document = doc
             Dim laytable As Teigha.DatabaseServices.LayerTable
 
-            ta = ldoc.Database.TransactionManager.StartTransaction()
-            ld = ldoc.LockDocument
+            ta = doc.Database.TransactionManager.StartTransaction()
+            ld = doc.LockDocument
             unlockMarkupLayer(doc, ta)
             ' The selection uses the same prefix pattern as the layer names.
             Dim SelSet As Bricscad.EditorInput.SelectionSet = ISH.ISHAcadConn.ISHAcTools.getSelectionSet(doc.Editor, UC_RedliningTree.MarkupPraefix & "*", False, False, "")
@@ -1672,7 +1665,7 @@ Public Class UC_RedliningTree
                         Dim res As Integer
                         ' The file content sent is zero bytes; headerId.ToString is passed as a
                         ' further argument.
-                        Dim upl As Byte() = New List(Of Byte)().ToArray()
+                        Dim upl As Byte() = New Byte() {}
                         res = cs.UploadFile(upl, HID, FileName, FileDescription, 4224, 14, headerId.ToString, False, "")
 
                         ' UploadFile returns -1 on failure. Any other value closes the header and
