@@ -745,8 +745,8 @@ Public Class UC_RedliningTree
                         ' belongs to one. It is not modified.
                         Dim bref As Teigha.DatabaseServices.BlockReference = CType(ta.GetObject(AttRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
                         If (Not bref Is Nothing) AndAlso TypeOf (bref) Is Teigha.DatabaseServices.BlockReference Then
-                            Dim NewPos As New Teigha.Geometry.Vector3d(tChg.ChangedData.NewPosition.X - tChg.ChangedData.OldPosition.X, tChg.ChangedData.NewPosition.Y - tChg.ChangedData.OldPosition.Y, 0)
-                            Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(NewPos)
+                            Dim Pointdifference As New Teigha.Geometry.Vector3d(tChg.ChangedData.NewPosition.X - tChg.ChangedData.OldPosition.X, tChg.ChangedData.NewPosition.Y - tChg.ChangedData.OldPosition.Y, 0)
+                            Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(Pointdifference)
                             AttRef.TransformBy(matDispl)
 
                         End If
@@ -902,9 +902,9 @@ Public Class UC_RedliningTree
                         AttRef.WidthFactor = tAtt.WidthFactor
                         AttRef.Height = tAtt.TextHeight
                         AttRef.Rotation = tAtt.Rotation / 180 * Math.PI
-                        Dim NewPos As New Teigha.Geometry.Vector3d(tBref.Position.X + tAtt.X - AttRef.Position.X, tBref.Position.Y + tAtt.Y - AttRef.Position.Y, 0)
+                        Dim Pointdifference As New Teigha.Geometry.Vector3d(tBref.Position.X + tAtt.X - AttRef.Position.X, tBref.Position.Y + tAtt.Y - AttRef.Position.Y, 0)
 
-                        Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(NewPos)
+                        Dim matDispl As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(Pointdifference)
                         AttRef.TransformBy(matDispl)
                     End If
                 Next
@@ -959,17 +959,17 @@ Public Class UC_RedliningTree
                 If TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance OrElse TypeOf (CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGIcon Then
 
 
-                    Dim changeArrowCenter2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldPosition)
+                    Dim changeArrowStart2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldPosition)
                     Dim changeArrowEnd2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.NewPosition)
                     ' The arrow is a polyline whose shaft runs 75 % of the way, followed by a head
                     ' tapering to zero width. Widths scale with the distance. For example, old
                     ' (0,0) and new (20,0) give factor 2: shaft width 2 up to (15,0), then the
                     ' head starts at width 6 and narrows to 0 at (20,0).
-                    Dim second2d As New Teigha.Geometry.Point2d(changeArrowCenter2d.X + (changeArrowEnd2d.X - changeArrowCenter2d.X) * 0.75, changeArrowCenter2d.Y + (changeArrowEnd2d.Y - changeArrowCenter2d.Y) * 0.75)
-                    Dim dist As Double = ISH.ISHGeometrics.mMath.GetDist2d(changeArrowCenter2d, changeArrowEnd2d)
+                    Dim second2d As New Teigha.Geometry.Point2d(changeArrowStart2d.X + (changeArrowEnd2d.X - changeArrowStart2d.X) * 0.75, changeArrowStart2d.Y + (changeArrowEnd2d.Y - changeArrowStart2d.Y) * 0.75)
+                    Dim dist As Double = ISH.ISHGeometrics.mMath.GetDist2d(changeArrowStart2d, changeArrowEnd2d)
                     Dim factor As Double = dist / 10
                     Dim changeArrow As Teigha.DatabaseServices.Polyline = New Teigha.DatabaseServices.Polyline
-                    changeArrow.AddVertexAt(0, changeArrowCenter2d, 0, factor, factor)
+                    changeArrow.AddVertexAt(0, changeArrowStart2d, 0, factor, factor)
                     changeArrow.AddVertexAt(1, second2d, 0, 3 * factor, 0)
                     changeArrow.AddVertexAt(2, changeArrowEnd2d, 0, 0, 0)
 
@@ -985,16 +985,16 @@ Public Class UC_RedliningTree
                     Dim attref As Teigha.DatabaseServices.AttributeReference = ta.GetObject(objId, Teigha.DatabaseServices.OpenMode.ForRead)
                     Dim bref As Teigha.DatabaseServices.BlockReference = ta.GetObject(attref.OwnerId, Teigha.DatabaseServices.OpenMode.ForRead)
                     Dim RelpointOffset As New Teigha.Geometry.Point2d(bref.Position.X, bref.Position.Y)
-                    Dim changeArrowCenter2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldPosition)
-                    changeArrowCenter2d = New Teigha.Geometry.Point2d(changeArrowCenter2d.X + RelpointOffset.X, changeArrowCenter2d.Y + RelpointOffset.Y)
+                    Dim changeArrowStart2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.OldPosition)
+                    changeArrowStart2d = New Teigha.Geometry.Point2d(changeArrowStart2d.X + RelpointOffset.X, changeArrowStart2d.Y + RelpointOffset.Y)
 
                     Dim changeArrowEnd2d As Teigha.Geometry.Point2d = ISH.ISHGeometrics.mMath.ISHPnt2P2D(CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.NewPosition)
                     changeArrowEnd2d = New Teigha.Geometry.Point2d(changeArrowEnd2d.X + RelpointOffset.X, changeArrowEnd2d.Y + RelpointOffset.Y)
-                    Dim second2d As New Teigha.Geometry.Point2d(changeArrowCenter2d.X + (changeArrowEnd2d.X - changeArrowCenter2d.X) * 0.75, changeArrowCenter2d.Y + (changeArrowEnd2d.Y - changeArrowCenter2d.Y) * 0.75)
-                    Dim dist As Double = ISH.ISHGeometrics.mMath.GetDist2d(changeArrowCenter2d, changeArrowEnd2d)
+                    Dim second2d As New Teigha.Geometry.Point2d(changeArrowStart2d.X + (changeArrowEnd2d.X - changeArrowStart2d.X) * 0.75, changeArrowStart2d.Y + (changeArrowEnd2d.Y - changeArrowStart2d.Y) * 0.75)
+                    Dim dist As Double = ISH.ISHGeometrics.mMath.GetDist2d(changeArrowStart2d, changeArrowEnd2d)
                     Dim factor As Double = dist / 10
                     Dim changeArrow As Teigha.DatabaseServices.Polyline = New Teigha.DatabaseServices.Polyline
-                    changeArrow.AddVertexAt(0, changeArrowCenter2d, 0, factor, factor)
+                    changeArrow.AddVertexAt(0, changeArrowStart2d, 0, factor, factor)
                     changeArrow.AddVertexAt(1, second2d, 0, 3 * factor, 0)
                     changeArrow.AddVertexAt(2, changeArrowEnd2d, 0, 0, 0)
 
@@ -1108,13 +1108,13 @@ Public Class UC_RedliningTree
                 ' Nothing is drawn when the new value is Nothing, although ExecuteChange clears
                 ' the attribute in that case.
                 If Not nodechg.ChangedData.NewValue Is Nothing Then
-                    Dim tAttId As Teigha.DatabaseServices.ObjectId
+                    Dim tBlockId As Teigha.DatabaseServices.ObjectId
                     Dim tisOK As Boolean = False
                     Try
                         If TypeOf (nodechg.ChangedData.GraphObject) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupInstance OrElse nodechg.ChangedData.GraphObject.AcadBlockHandle = String.Empty Then
-                            tAttId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadHandle)), 0)
+                            tBlockId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadHandle)), 0)
                         Else
-                            tAttId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadBlockHandle)), 0)
+                            tBlockId = doc.Database.GetObjectId(False, New Teigha.DatabaseServices.Handle(CLng("&h" & nodechg.ChangedData.GraphObject.AcadBlockHandle)), 0)
                         End If
                         tisOK = True
                         If nodechg.ChangedData.NewValue Is Nothing Then tisOK = False
@@ -1123,7 +1123,7 @@ Public Class UC_RedliningTree
                     End Try
 
                     If tisOK Then
-                        Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, Teigha.DatabaseServices.OpenMode.ForRead)
+                        Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tBlockId, Teigha.DatabaseServices.OpenMode.ForRead)
                         Dim ChBref As Teigha.DatabaseServices.BlockReference = CheckingEntity
                         If (Not ChBref Is Nothing) AndAlso TypeOf (ChBref) Is Teigha.DatabaseServices.BlockReference Then
                             Dim AttRef As Teigha.DatabaseServices.AttributeReference = ISH.ISHAcadConn.ISHAcTools.BlockRefGetAttRef(ta, ChBref.AttributeCollection, CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.PropertyName, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1149,7 +1149,7 @@ Public Class UC_RedliningTree
                         End If
                     Else
                         If tisOK Then
-                            Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tAttId, Teigha.DatabaseServices.OpenMode.ForRead)
+                            Dim CheckingEntity As Teigha.DatabaseServices.Entity = ta.GetObject(tBlockId, Teigha.DatabaseServices.OpenMode.ForRead)
                             Dim ChBref As Teigha.DatabaseServices.BlockReference = CheckingEntity
                             If (Not ChBref Is Nothing) AndAlso TypeOf (ChBref) Is Teigha.DatabaseServices.BlockReference Then
                                 Dim AttRef As Teigha.DatabaseServices.AttributeReference = ISH.ISHAcadConn.ISHAcTools.BlockRefGetAttRef(ta, ChBref.AttributeCollection, CType(tDrawNode, Markup.Core.MarkupElementChangeNode).ChangedData.PropertyName, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -1523,8 +1523,8 @@ Public Class UC_RedliningTree
 
             For Each row As DataRow In data.Rows
                 ' UID must be valid GUID text; anything else throws out to the caller.
-                Dim x = Markup.Core.DBLayer.SelectHeader(ds, New Guid(row("UID").ToString()))
-                If Not x Is Nothing AndAlso x.Rows.Count > 0 Then
+                Dim existing = Markup.Core.DBLayer.SelectHeader(ds, New Guid(row("UID").ToString()))
+                If Not existing Is Nothing AndAlso existing.Rows.Count > 0 Then
                     Return False
                 Else
                     Markup.Core.DBLayer.InsertHeader(ds, New Guid(row("UID").ToString()), row("DESCRIPTION").ToString(), row("USERNAME").ToString(), row("LOGONNAME").ToString(), row("CHUID"), row("STATE").ToString(), Nothing)
@@ -1577,10 +1577,8 @@ Public Class UC_RedliningTree
                     ' The document content must be XML that DataSet.ReadXml can read.
                     Dim ss As New IO.MemoryStream(vDoku.Data)
 
-                    ' This local DataSet hides the field ds inside this method only; AddHeaders
-                    ' and AddLayers still write through the field.
-                    Dim ds As New DataSet
-                    ds.ReadXml(ss)
+                    Dim markupData As New DataSet
+                    markupData.ReadXml(ss)
                     Dim result As Boolean
 
                     result = True
@@ -1588,7 +1586,7 @@ Public Class UC_RedliningTree
                     ' Tables are handled in the order they appear in the XML. Once the headers
                     ' report an existing UID the loop stops, so layer tables after them are
                     ' skipped, while layer tables before them have already been written.
-                    For Each dt As DataTable In ds.Tables
+                    For Each dt As DataTable In markupData.Tables
                         If result = False Then
                             Exit For
                         End If
@@ -1650,11 +1648,11 @@ Public Class UC_RedliningTree
                 Dim FileName As String = result(0)
                 Dim FileDescription As String = result(1)
                 Dim HID As String = result(2)
-                Dim CancelClicked As String = result(3)
+                Dim SaveClicked As String = result(3)
 
 
                 ' The upload only proceeds when the flag is the text "True".
-                If CancelClicked = "True" Then
+                If SaveClicked = "True" Then
 
                     If HID Is Nothing OrElse String.IsNullOrWhiteSpace(HID) Then
                         MsgBox("Es wurde keine HID ausgewählt!", MsgBoxStyle.Exclamation, Nothing)
