@@ -1,9 +1,9 @@
-''' <summary>One test a job of ../shared/JOBS.md, started where its user starts it.</summary>
+''' <summary>One test for each job of the panel, started where its user starts it.</summary>
 Public Class JobTests
     Inherits PanelTest
 
     <Fact>
-    Public Sub Job01_InitShowsHeadersFoldersAndElements()
+    Public Sub InitShowsHeadersFoldersAndElements()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
         Dim header As Markup.Core.MarkupHeaderNode = Tree.Nodes.Cast(Of TreeNode).Single
@@ -15,7 +15,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job02_ReloadShowsRowsAddedMeanwhile()
+    Public Sub ReloadShowsRowsAddedMeanwhile()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
         AddHeader(Guid.NewGuid, "Nachtrag")
@@ -24,7 +24,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job03_MarkDoneSetsHeaderToReview()
+    Public Sub MarkDoneSetsHeaderToReview()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
         Click("Prüfung", "Markup als erledigt markieren")
@@ -32,7 +32,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job04_HandOverUploadsAndClosesTheMarkup()
+    Public Sub HandOverUploadsAndClosesTheMarkup()
         Dim store As String = SignIn()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
@@ -49,7 +49,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job05_DrawFolderDrawsEveryElementOnTheLockedMarkupLayer()
+    Public Sub DrawFolderDrawsEveryElementOnTheLockedMarkupLayer()
         OpenDrawing(Blocks)
         AddLayer("Gemischt", "<circle x='1' y='1' radius='1'/><change kind='group' handle='1A3' deleted='1'/>", sort:=1)
         Connect("Markierungen", Markups)
@@ -85,7 +85,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job06_DrawElementDrawsOnlyThatElement()
+    Public Sub DrawElementDrawsOnlyThatElement()
         OpenDrawing(Blocks)
         Connect("Markierungen", Markups)
         Dim before As Long = ISH.ISHTools.ISHMessaging.MessagesLastID(0)
@@ -97,7 +97,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job07_ZoomToMarkupFramesThePolylineInModelSpace()
+    Public Sub ZoomToMarkupFramesThePolylineInModelSpace()
         OpenDrawing(Blocks, layout:="Layout1")
         Connect("Markierungen", Markups)
         Click("polyline", "Zoom auf Markierung")
@@ -107,7 +107,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job08_ShowChangesDrawsPreviewsOnTheChangeLayer()
+    Public Sub ShowChangesDrawsPreviewsOnTheChangeLayer()
         ConnectChangesAndNewItem()
         Click("Änderungen", "Änderungen anzeigen")
         Click("Neu", "Änderungen anzeigen")
@@ -129,7 +129,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job09_CarryOutChangesAppliesThemToTheDrawing()
+    Public Sub CarryOutChangesAppliesThemToTheDrawing()
         ConnectChangesAndNewItem()
         Click("Änderungen", "Änderungen durchführen")
         Click("Neu", "Änderungen durchführen")
@@ -153,7 +153,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_ZoomToChangeFramesTheMove()
+    Public Sub ZoomToChangeFramesTheMove()
         OpenDrawing(Inserts)
         Connect("Änderungen", Changes, "change")
         Click("Änderung group 1A3", "Zoom auf Element durchführen")
@@ -161,7 +161,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_AutomaticZoomFollowsTheSelection()
+    Public Sub AutomaticZoomFollowsTheSelection()
         OpenDrawing(Inserts)
         Connect("Änderungen", Changes, "change")
         Panel.Controls.OfType(Of CheckBox).Single(Function(c) c.Text = "Automatischer Zoom").Checked = True
@@ -171,7 +171,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job12_EraseTakesEveryMarkupEntityAndLayer()
+    Public Sub EraseTakesEveryMarkupEntityAndLayer()
         OpenDrawing(Blocks & "<layer name='ELDATIAViewMarkupAlt'/><insert handle='500' block='PIN' layer='ELDATIAViewMarkupAlt' x='0' y='0'/>
                                <insert handle='501' block='PIN' layer='ELDATIAViewMarkup__CHANGE' x='0' y='0'/>")
         Connect("Markierungen", Markups)
@@ -185,7 +185,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job13_ImportFromCloudAddsTheMarkup()
+    Public Sub ImportFromCloudAddsTheMarkup()
         Dim uid As Guid = SignInWithDocument()
         OpenDrawing(Blocks)
         Init()
@@ -198,7 +198,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job15_AnotherDrawingIsOpenedOnRequest()
+    Public Sub AnotherDrawingIsOpenedOnRequest()
         OpenDrawing(Blocks)
         Dim other As Bricscad.ApplicationServices.Document = OpenDrawing(Blocks, "anderer.dwg", activate:=False)
         Connect("Markierungen", Markups, dwg:=other.Name)
