@@ -944,7 +944,6 @@ Public Class UC_RedliningTree
     ''' </summary>
     Private Sub DrawChange(ByVal doc As Bricscad.ApplicationServices.Document, ByVal ta As Teigha.DatabaseServices.Transaction,
                               ByVal tDrawNode As MarkupBaseNode)
-        Dim tmsgID As Long = MessagesLastID(MsgTypes.All)
         Try
             Dim idChange As Teigha.DatabaseServices.ObjectId
             Dim btr As Teigha.DatabaseServices.BlockTableRecord
@@ -1216,7 +1215,6 @@ Public Class UC_RedliningTree
             End If
         Catch ex As Exception
             ISH.ISHTools.ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "DrawChange", ex, MsgTypes.All, False, Nothing)
-        Finally
         End Try
     End Sub
     ''' <summary>
@@ -1336,20 +1334,20 @@ Public Class UC_RedliningTree
             ElseIf TypeOf (grnode) Is ISH.ISH2DEngine.ISHGraphObjects.ISHGCircle Then
 
                 Dim tGCirc As ISH.ISH2DEngine.ISHGraphObjects.ISHGCircle = CType(grnode, ISH.ISH2DEngine.ISHGraphObjects.ISHGCircle)
-                Dim newpoly As Teigha.DatabaseServices.Circle = New Teigha.DatabaseServices.Circle(
+                Dim newcircle As Teigha.DatabaseServices.Circle = New Teigha.DatabaseServices.Circle(
                     New Teigha.Geometry.Point3d(tGCirc.X, tGCirc.Y, 0),
                     New Teigha.Geometry.Vector3d(0, 0, 1),
                     tGCirc.Radius
                 )
-                newpoly.LayerId = tLayID
-                btr.AppendEntity(newpoly)
-                ta.AddNewlyCreatedDBObject(newpoly, True)
+                newcircle.LayerId = tLayID
+                btr.AppendEntity(newcircle)
+                ta.AddNewlyCreatedDBObject(newcircle, True)
                 If tGCirc.Filled Then
                     Dim hatch1 As Teigha.DatabaseServices.Hatch = New Teigha.DatabaseServices.Hatch()
                     hatch1.LayerId = tLayID
 
                     Dim ids1 As Teigha.DatabaseServices.ObjectIdCollection = New Teigha.DatabaseServices.ObjectIdCollection()
-                    ids1.Add(newpoly.ObjectId)
+                    ids1.Add(newcircle.ObjectId)
 
                     hatch1.AppendLoop(Teigha.DatabaseServices.HatchLoopTypes.[Default], ids1)
                     hatch1.HatchStyle = Teigha.DatabaseServices.HatchStyle.Normal
